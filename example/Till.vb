@@ -13,6 +13,7 @@ Module Till
     Sub Main(args As String())
         Select Case args(0)
             Case "manual" : m_objProvider = New clsEftposProviderManual
+            Case "tyro" : m_objProvider = New clsEftposProviderTyro
             Case Else
                 Console.WriteLine("Unknown provider " & args(0))
                 Return

@@ -1,4 +1,3 @@
-Imports BradaNor.IEftposProvider
 Imports Tyro.Integ
 Imports Tyro.Integ.TerminalAdapterHeadless
 Imports Tyro.Integ.TerminalAdapterBase
