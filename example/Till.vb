@@ -14,6 +14,7 @@ Module Till
         Select Case args(0)
             Case "manual" : m_objProvider = New clsEftposProviderManual
             Case "tyro" : m_objProvider = New clsEftposProviderTyro
+            Case "pceftpos" : m_objProvider = New clsEftposProviderPCEFTPOS
             Case Else
                 Console.WriteLine("Unknown provider " & args(0))
                 Return

@@ -83,3 +83,29 @@ Public Class TransactionErrorEventArgs
         ErrorText = strErrorText
     End Sub
 End Class
+
+''' <summary>
+''' A line the EFT-Client shows that needs no answer.
+''' </summary>
+Public Class MessageUpdatedEventArgs
+    Inherits EventArgs
+    Public ReadOnly Property Message As String
+
+    Public Sub New(strMessage As String)
+        Message = strMessage
+    End Sub
+End Class
+
+''' <summary>
+''' A question the EFT-Client asks, and the answers it offers.
+''' </summary>
+Public Class QuestionAskedEventArgs
+    Inherits EventArgs
+    Public ReadOnly Property Question As String
+    Public ReadOnly Property Responses As String()
+
+    Public Sub New(strQuestion As String, strResponses As String())
+        Question = strQuestion
+        Responses = strResponses
+    End Sub
+End Class

@@ -412,7 +412,7 @@ Public Class clsEftposProviderPCEFTPOS
     Private Sub m_objPCEFTPOS_QuestionAsked(sender As Object, e As QuestionAskedEventArgs) Handles m_objPCEFTPOS.QuestionAsked
         Log.LogDebug($"m_objPCEFTPOS.QuestionAsked {If(e?.Question, "<null>")}")
         ' Show question
-        RaiseEvent TransactionDisplay(Me, New TransactionDisplayEventArgs(New String() {e.Question, String.Join(", '", e.Responses)}))
+        RaiseEvent TransactionDisplay(Me, New TransactionDisplayEventArgs(New String() {e.Question, String.Join(", ", e.Responses)}))
         ' A new question form is created for each question the terminal asks.
         m_frmQuestion = New frmEftposQuestion(e.Question, e.Responses)
         If m_frmTransaction IsNot Nothing Then
@@ -513,6 +513,7 @@ Public Class clsEftposProviderPCEFTPOS
     End Sub
 
     Private Sub m_frmSettle_TransactionStart() Handles m_frmSettle.TransactionStart
+        m_intTransactionType = TransactionType.Settlement
         ' State the settle has started
         m_frmSettle.StateInTransaction = True
         ' Do the settlement
@@ -579,7 +580,8 @@ Public Class clsEftposProviderPCEFTPOS
         Log.LogDebug("PerformSettlement")
         Dim trResult As TransactionResult = Nothing
 
-        m_intTransactionType = TransactionType.Settlement
+        ' The terminal test runs first; m_frmSettle_TransactionStart sets Settlement.
+        m_intTransactionType = TransactionType.TestTerminal
         m_strTransactionReference = ""
         m_strTransactionAuthNo = ""
         m_decSurcharge = 0

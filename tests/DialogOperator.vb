@@ -4,8 +4,10 @@ Imports System.Threading
 ''' Operates the dialogs a provider opens, as an operator would. Started before the Perform call,
 ''' its WinForms timer runs each step in turn once the step can act on an open form. After 30
 ''' seconds without progress it closes every open form, so a broken job fails instead of hanging.
+''' A new operator retires the one before it.
 ''' </summary>
 Public Class DialogOperator
+    Private Shared s_opCurrent As DialogOperator
     Private ReadOnly m_queSteps As New Queue(Of Func(Of Boolean))
     Private WithEvents m_tmrTick As New Windows.Forms.Timer With {.Interval = 100}
     Private m_dtmProgress As DateTime = DateTime.Now
@@ -24,6 +26,8 @@ Public Class DialogOperator
         AddHandler objProvider.TransactionDisplay, Sub(s, e) Events.Add("Display " & String.Join(" | ", e.Lines))
         AddHandler objProvider.TransactionComplete, Sub(s, e) Events.Add(String.Format("Complete {0} {1} {2} {3} {4} {5} {6} {7}", e.Type, e.Amount, e.CashOut, e.Success, e.Status, e.Reference, e.AuthNo, e.Surcharge))
         AddHandler objProvider.TransactionError, Sub(s, e) Events.Add(String.Format("Error {0} {1}", e.Type, e.ErrorText))
+        If s_opCurrent IsNot Nothing Then s_opCurrent.m_tmrTick.Stop()
+        s_opCurrent = Me
         m_tmrTick.Start()
     End Sub
 
@@ -81,6 +85,11 @@ Public Class DialogOperator
     ''' <summary>Waits for a dialog whose status line holds this text.</summary>
     Public Shared Function WaitStatus(strText As String) As Func(Of DialogOperator, Boolean)
         Return Function(op) Application.OpenForms.OfType(Of frmEftposBase)().Any(Function(f) f.StatusText.Contains(strText))
+    End Function
+
+    ''' <summary>Waits for an event whose line starts with this text.</summary>
+    Public Shared Function WaitEvent(strStart As String) As Func(Of DialogOperator, Boolean)
+        Return Function(op) op.Events.Any(Function(strEvent) strEvent.StartsWith(strStart))
     End Function
 
     ''' <summary>Records the status line and its colour of the open dialog.</summary>
