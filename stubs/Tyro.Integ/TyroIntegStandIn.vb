@@ -76,7 +76,10 @@ Namespace Global.Tyro.Integ
         End Sub
 
         Public Sub AnswerQuestion(strAnswer As String)
-            If m_intState = TerminalState.WaitingForAnswer Then Later(0, m_intTransaction, Sub() Complete(If(strAnswer = "Yes", "APPROVED", "DECLINED")))
+            If m_intState = TerminalState.WaitingForAnswer Then
+                m_intState = TerminalState.Idle
+                Later(0, m_intTransaction, Sub() Complete(If(strAnswer = "Yes", "APPROVED", "DECLINED")))
+            End If
         End Sub
 
         Public Sub AttemptCancel()
