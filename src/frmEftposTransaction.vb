@@ -7,11 +7,11 @@ Public Class frmEftposTransaction
 
     Public Event TransactionStart(decAmount As Decimal, decCashOut As Decimal, blnIsMoto As Boolean)
 
-    Protected lblPrompt As New Label With {.Location = New Point(12, 12), .Size = New Size(396, 34)}
-    Protected txtAmount As New TextBox With {.Name = "txtAmount", .Location = New Point(120, 50), .Width = 110}
-    Protected txtCashOut As New TextBox With {.Name = "txtCashOut", .Location = New Point(120, 80), .Width = 110}
+    Private lblPrompt As New Label With {.Location = New Point(12, 12), .Size = New Size(396, 34)}
+    Private txtAmount As New TextBox With {.Name = "txtAmount", .Location = New Point(120, 50), .Width = 110}
+    Private txtCashOut As New TextBox With {.Name = "txtCashOut", .Location = New Point(120, 80), .Width = 110}
     Protected chkMoto As New CheckBox With {.Text = "MO/TO", .Location = New Point(250, 50)}
-    Protected WithEvents btnStart As New Button With {.Text = "Start", .Location = New Point(12, 190), .Size = New Size(90, 28)}
+    Private WithEvents btnStart As New Button With {.Text = "Start", .Location = New Point(12, 190), .Size = New Size(90, 28)}
 
     Private m_blnAllowAmount As Boolean
     Private m_decMaxAmount As Decimal

@@ -27,13 +27,19 @@ Public Class frmPCEFTPOS
     End Sub
 
     Public Sub BeginSale(decAmount As Decimal, decCashOut As Decimal, blnIsMoto As Boolean)
-        Send(TransactionType.Sale, decAmount, decCashOut, Function() m_objEFTClient.DoTransaction(New EFTTransactionRequest With {
-            .TxnType = "P"c, .TxnRef = DateTime.Now.ToString("yyMMddHHmmssfff"), .AmtPurchase = decAmount, .AmtCash = decCashOut, .Moto = blnIsMoto}))
+        BeginTransaction(TransactionType.Sale, "P"c, decAmount, decCashOut, blnIsMoto)
     End Sub
 
     Public Sub BeginRefund(decAmount As Decimal, decCashOut As Decimal)
-        Send(TransactionType.Refund, decAmount, decCashOut, Function() m_objEFTClient.DoTransaction(New EFTTransactionRequest With {
-            .TxnType = "R"c, .TxnRef = DateTime.Now.ToString("yyMMddHHmmssfff"), .AmtPurchase = decAmount, .AmtCash = decCashOut}))
+        BeginTransaction(TransactionType.Refund, "R"c, decAmount, decCashOut, False)
+    End Sub
+
+    ''' <summary>
+    ''' Sends a purchase ("P"c) or refund ("R"c) request with a new TxnRef.
+    ''' </summary>
+    Private Sub BeginTransaction(intType As TransactionType, chrTxnType As Char, decAmount As Decimal, decCashOut As Decimal, blnIsMoto As Boolean)
+        Send(intType, decAmount, decCashOut, Function() m_objEFTClient.DoTransaction(New EFTTransactionRequest With {
+            .TxnType = chrTxnType, .TxnRef = DateTime.Now.ToString("yyMMddHHmmssfff"), .AmtPurchase = decAmount, .AmtCash = decCashOut, .Moto = blnIsMoto}))
     End Sub
 
     Public Sub TestTerminal()
