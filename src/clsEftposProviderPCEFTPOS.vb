@@ -513,7 +513,6 @@ Public Class clsEftposProviderPCEFTPOS
     End Sub
 
     Private Sub m_frmSettle_TransactionStart() Handles m_frmSettle.TransactionStart
-        m_intTransactionType = TransactionType.Settlement
         ' State the settle has started
         m_frmSettle.StateInTransaction = True
         ' Do the settlement
@@ -580,8 +579,7 @@ Public Class clsEftposProviderPCEFTPOS
         Log.LogDebug("PerformSettlement")
         Dim trResult As TransactionResult = Nothing
 
-        ' The terminal test runs first; m_frmSettle_TransactionStart sets Settlement.
-        m_intTransactionType = TransactionType.TestTerminal
+        m_intTransactionType = TransactionType.Settlement
         m_strTransactionReference = ""
         m_strTransactionAuthNo = ""
         m_decSurcharge = 0

@@ -87,16 +87,12 @@ Public Class frmPCEFTPOS
     End Sub
 
     ''' <summary>
-    ''' Raises TransactionComplete on this form's thread, followed by SettlementReady after a
-    ''' successful terminal test.
+    ''' Raises TransactionComplete on this form's thread.
     ''' </summary>
     Private Sub Complete(intType As TransactionType, blnSuccess As Boolean, objResponse As EFTTransactionResponse)
         Dim objArgs As New TransactionCompleteEventArgs(intType, objResponse.AmtPurchase, objResponse.AmtCash, blnSuccess, If(blnSuccess, TransactionStatus.Approved, TransactionStatus.Declined),
                                                         objResponse.TxnRef, objResponse.AuthCode, objResponse.AmtSurcharge)
-        BeginInvoke(New MethodInvoker(Sub()
-                                          RaiseEvent TransactionComplete(Me, objArgs)
-                                          If intType = TransactionType.TestTerminal AndAlso blnSuccess Then RaiseEvent SettlementReady()
-                                      End Sub))
+        BeginInvoke(New MethodInvoker(Sub() RaiseEvent TransactionComplete(Me, objArgs)))
     End Sub
 
     Private Sub Fail(strReason As String)
@@ -108,8 +104,16 @@ Public Class frmPCEFTPOS
         Complete(m_intTransactionType, e.Response.Success, e.Response)
     End Sub
 
+    ''' <summary>
+    ''' A terminal that passes its test is ready to settle; one that fails it raises
+    ''' TransactionError with its answer.
+    ''' </summary>
     Private Sub m_objEFTClient_OnStatus(sender As Object, e As EFTEventArgs(Of EFTStatusResponse)) Handles m_objEFTClient.OnStatus
-        Complete(TransactionType.TestTerminal, e.Response.Success, New EFTTransactionResponse)
+        If e.Response.Success Then
+            BeginInvoke(New MethodInvoker(Sub() RaiseEvent SettlementReady()))
+        Else
+            Fail(e.Response.ResponseText)
+        End If
     End Sub
 
     Private Sub m_objEFTClient_OnSettlement(sender As Object, e As EFTEventArgs(Of EFTSettlementResponse)) Handles m_objEFTClient.OnSettlement

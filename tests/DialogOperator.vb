@@ -11,7 +11,7 @@ Public Class DialogOperator
     Private ReadOnly m_queSteps As New Queue(Of Func(Of Boolean))
     Private WithEvents m_tmrTick As New Windows.Forms.Timer With {.Interval = 100}
     Private m_dtmProgress As DateTime = DateTime.Now
-    ''' <summary>The status lines read by <see cref="ReadStatus"/>.</summary>
+    ''' <summary>The lines read by <see cref="ReadStatus"/> and <see cref="ReadButtons"/>.</summary>
     Public ReadOnly StatusSeen As New List(Of String)
     ''' <summary>Every event the provider raised, one line each.</summary>
     Public ReadOnly Events As New List(Of String)
@@ -97,6 +97,15 @@ Public Class DialogOperator
         Return Function(op)
                    Dim frmOpen = Application.OpenForms.OfType(Of frmEftposBase)().First()
                    op.StatusSeen.Add(frmOpen.StatusType.ToString() & " " & frmOpen.StatusText)
+                   Return True
+               End Function
+    End Function
+
+    ''' <summary>Records the enabled buttons of the open dialog.</summary>
+    Public Shared Function ReadButtons() As Func(Of DialogOperator, Boolean)
+        Return Function(op)
+                   Dim frmOpen = Application.OpenForms.OfType(Of frmEftposBase)().First()
+                   op.StatusSeen.Add("Enabled " & String.Join(", ", frmOpen.Controls.OfType(Of Button)().Where(Function(b) b.Enabled).Select(Function(b) b.Text)))
                    Return True
                End Function
     End Function

@@ -73,12 +73,18 @@ Public Class PCEFTPOSProviderTests
         End Using
     End Sub
 
-    ''' <summary>P5: settlement tests the terminal, shows "Ready to settle", then settles what
-    ''' was approved; with nothing approved it fails.</summary>
+    ''' <summary>P5: settlement tests the terminal and shows "Ready to settle" with Settle and
+    ''' Close enabled; Close there ends with no result, Settle settles what was approved, and with
+    ''' nothing approved it fails.</summary>
     <Fact>
     Public Sub SettlementAfterTerminalTest()
         Using objProvider As New clsEftposProviderPCEFTPOS With {.Prompt = "Sale"}
-            Dim op As New Op(objProvider, Op.Click("Start"))
+            Dim op As New Op(objProvider, Op.WaitStatus("Ready to settle"), Op.ReadButtons(), Op.Click("Close"))
+            Assert.Null(objProvider.PerformSettlement(Nothing))
+            Assert.Equal({"Enabled Close, Settle"}, op.StatusSeen)
+            Assert.Equal({"Begin TestTerminal 0 0"}, op.Events)
+
+            op = New Op(objProvider, Op.Click("Start"))
             objProvider.PerformSale(Nothing, 2D, 0D, False)
 
             op = New Op(objProvider, Op.WaitStatus("Ready to settle"), Op.Click("Settle"))
