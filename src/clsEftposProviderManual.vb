@@ -57,8 +57,8 @@ Public Class clsEftposProviderManual
 
     Private m_blnAllowAmount As Boolean = True
     ''' <summary>
-    ''' m_decMaxAmount is never passed to the form. MaxAmount therefore has no effect on either
-    ''' dialog.
+    ''' m_decMaxAmount is passed to the form as the amount limit of both dialogs; zero means no
+    ''' limit.
     ''' </summary>
     Private m_decMaxAmount As Decimal
 
@@ -162,7 +162,7 @@ Public Class clsEftposProviderManual
         End Get
         Set(ByVal value As Decimal)
             ' Only negatives are rejected. Zero is accepted here despite the summary.
-            If value < 0 Then Throw New ArgumentOutOfRangeException("MaxCashOut must be a positive value.")
+            If value < 0 Then Throw New ArgumentOutOfRangeException("MaxCashOut", value, "MaxCashOut must be a positive value.")
             m_decMaxCashOut = value
         End Set
     End Property
@@ -392,12 +392,11 @@ Public Class clsEftposProviderManual
         m_intTransactionType = TransactionType.Refund
         m_strTransactionReference = ""
         m_strTransactionAuthNo = ""
-        ' m_decAmount is not reset here. It changes only when the form raises TransactionStart, so
-        ' a dialog cancelled before starting leaves the previous amount in Amount.
+        m_decAmount = 0
         m_decCashOut = 0
 
         'create the transaction
-        m_frmTransaction = New frmEftposTransactionManual(m_strPrompt, m_blnAllowAmount, decRefundAmount, decRefundAmount, m_blnAllowCashOut, m_decMaxCashOut, decCashIn)
+        m_frmTransaction = New frmEftposTransactionManual(m_strPrompt, m_blnAllowAmount, decRefundAmount, m_decMaxAmount, m_blnAllowCashOut, m_decMaxCashOut, decCashIn)
 
         'perform the transaction
         m_frmTransaction.ShowDialog(owner)
@@ -428,12 +427,11 @@ Public Class clsEftposProviderManual
         m_intTransactionType = TransactionType.Sale
         m_strTransactionReference = ""
         m_strTransactionAuthNo = ""
-        ' m_decAmount is not reset here. It changes only when the form raises TransactionStart, so
-        ' a dialog cancelled before starting leaves the previous amount in Amount.
+        m_decAmount = 0
         m_decCashOut = 0
 
         'create the transaction
-        m_frmTransaction = New frmEftposTransactionManual(m_strPrompt, m_blnAllowAmount, decSaleAmount, decSaleAmount, m_blnAllowCashOut, m_decMaxCashOut, decCashOut)
+        m_frmTransaction = New frmEftposTransactionManual(m_strPrompt, m_blnAllowAmount, decSaleAmount, m_decMaxAmount, m_blnAllowCashOut, m_decMaxCashOut, decCashOut)
 
         'perform the transaction
         m_frmTransaction.ShowDialog(owner)

@@ -87,7 +87,7 @@ Public Class clsEftposProviderPCEFTPOS
         End Get
         Set(value As Decimal)
             ' Zero is accepted; only negatives are rejected. The default limit is 1000.
-            If value < 0 Then Throw New ArgumentOutOfRangeException("MaxCashOut must be a positive value.")
+            If value < 0 Then Throw New ArgumentOutOfRangeException("MaxCashOut", value, "MaxCashOut must be a positive value.")
             m_decMaxCashOut = value
         End Set
     End Property
@@ -543,8 +543,8 @@ Public Class clsEftposProviderPCEFTPOS
     Public Function PerformRefund(ByVal owner As IWin32Window, ByVal decRefundAmount As Decimal, ByVal decCashIn As Decimal, ByVal blnIsMoto As Boolean) As TransactionResult Implements IEftposProvider.PerformRefund
         Log.LogDebug("PerformRefund")
         m_intTransactionType = TransactionType.Refund
-        ' The refund amount is passed both as the amount and as the second amount argument.
-        m_frmTransaction = New frmEftposTransaction(m_strPrompt, m_blnAllowAmount, decRefundAmount, decRefundAmount, m_blnAllowCashOut, m_decMaxCashOut, decCashIn, blnIsMoto)
+        ' The refund amount is the form's starting amount; MaxAmount is its limit.
+        m_frmTransaction = New frmEftposTransaction(m_strPrompt, m_blnAllowAmount, decRefundAmount, m_decMaxAmount, m_blnAllowCashOut, m_decMaxCashOut, decCashIn, blnIsMoto)
         ' Display refund amount screen
         Dim trResult As TransactionResult
         m_frmTransaction.ShowDialog(owner)
@@ -559,7 +559,7 @@ Public Class clsEftposProviderPCEFTPOS
     Public Function PerformSale(ByVal owner As IWin32Window, ByVal decSaleAmount As Decimal, ByVal decCashOut As Decimal, ByVal blnIsMoto As Boolean) As TransactionResult Implements IEftposProvider.PerformSale
         Log.LogDebug("PerformSale")
         m_intTransactionType = TransactionType.Sale
-        m_frmTransaction = New frmEftposTransaction(m_strPrompt, m_blnAllowAmount, decSaleAmount, decSaleAmount, m_blnAllowCashOut, m_decMaxCashOut, decCashOut, blnIsMoto)
+        m_frmTransaction = New frmEftposTransaction(m_strPrompt, m_blnAllowAmount, decSaleAmount, m_decMaxAmount, m_blnAllowCashOut, m_decMaxCashOut, decCashOut, blnIsMoto)
         ' Display sale amount screen
         Dim trResult As TransactionResult
         m_frmTransaction.ShowDialog(owner)
@@ -584,11 +584,10 @@ Public Class clsEftposProviderPCEFTPOS
         m_strTransactionAuthNo = ""
         m_decSurcharge = 0
 
-        ' This overwrites the shared prompt. Later sales and refunds show "Please wait..."
-        ' until Prompt is set again.
-        m_strPrompt = "Please wait..."
+        ' The settle form has its own prompt; the till's Prompt stays for later sales and refunds.
+        Dim strPrompt As String = "Please wait..."
         Log.LogDebug("New frmEftposSettle")
-        m_frmSettle = New frmEftposSettle(m_strPrompt)
+        m_frmSettle = New frmEftposSettle(strPrompt)
         ' State the settle has started
         m_frmSettle.StateInTransaction = True
 

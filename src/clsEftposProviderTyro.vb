@@ -101,7 +101,7 @@ Public Class clsEftposProviderTyro
         End Get
         Set(value As Decimal)
             ' Zero is accepted. Only negative values throw.
-            If value < 0D Then Throw New ArgumentOutOfRangeException("MaxCashOut must be a positive value.")
+            If value < 0D Then Throw New ArgumentOutOfRangeException("MaxCashOut", value, "MaxCashOut must be a positive value.")
             m_decMaxCashOut = value
         End Set
     End Property
@@ -469,7 +469,7 @@ Public Class clsEftposProviderTyro
         m_strTransactionAuthNo = ""
 
         'Display the refund form
-        m_frmTransaction = New frmEftposTransaction(m_strPrompt, m_blnAllowAmount, decRefundAmount, decRefundAmount, m_blnAllowCashOut, m_decMaxCashOut, decCashIn, blnIsMoto)
+        m_frmTransaction = New frmEftposTransaction(m_strPrompt, m_blnAllowAmount, decRefundAmount, m_decMaxAmount, m_blnAllowCashOut, m_decMaxCashOut, decCashIn, blnIsMoto)
         m_frmTransaction.ShowDialog(owner)
 
         'Retrieve the result from the form
@@ -496,7 +496,7 @@ Public Class clsEftposProviderTyro
         m_strTransactionAuthNo = ""
 
         'Display the sale form
-        m_frmTransaction = New frmEftposTransaction(m_strPrompt, m_blnAllowAmount, decSaleAmount, decSaleAmount, m_blnAllowCashOut, m_decMaxCashOut, decCashOut, blnIsMoto)
+        m_frmTransaction = New frmEftposTransaction(m_strPrompt, m_blnAllowAmount, decSaleAmount, m_decMaxAmount, m_blnAllowCashOut, m_decMaxCashOut, decCashOut, blnIsMoto)
         m_frmTransaction.ShowDialog(owner)
 
         'Retrieve the result from the form
@@ -517,12 +517,11 @@ Public Class clsEftposProviderTyro
         m_intTransactionType = TransactionType.Settlement
         m_strTransactionReference = ""
         m_strTransactionAuthNo = ""
-        ' This overwrites the shared prompt, so later sale and refund forms show it unless Prompt
-        ' is set again.
-        m_strPrompt = "Ready to settle"
+        ' The settle form has its own prompt; the till's Prompt stays for later sales and refunds.
+        Dim strPrompt As String = "Ready to settle"
 
         'Display the settle form
-        m_frmSettle = New frmEftposSettle(m_strPrompt)
+        m_frmSettle = New frmEftposSettle(strPrompt)
         m_frmSettle.ShowDialog(owner)
 
         'Retrieve the result from the form

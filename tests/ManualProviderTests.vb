@@ -65,7 +65,7 @@ Public Class ManualProviderTests
     ''' why; the provider refuses a missing prompt and negative limits.</summary>
     <Fact>
     Public Sub ChecksRefuseBadValues()
-        Using objProvider As New clsEftposProviderManual With {.Prompt = "Sale", .AllowCashOut = True}
+        Using objProvider As New clsEftposProviderManual With {.Prompt = "Sale", .AllowCashOut = True, .MaxAmount = 10D}
             Dim op As New Op(objProvider,
                              Op.Enter("txtAmount", ""), Op.Click("Start"), Op.ReadStatus(),
                              Op.Enter("txtAmount", "ten"), Op.Click("Start"), Op.ReadStatus(),
