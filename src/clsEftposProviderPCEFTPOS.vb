@@ -585,9 +585,8 @@ Public Class clsEftposProviderPCEFTPOS
         m_decSurcharge = 0
 
         ' The settle form has its own prompt; the till's Prompt stays for later sales and refunds.
-        Dim strPrompt As String = "Please wait..."
         Log.LogDebug("New frmEftposSettle")
-        m_frmSettle = New frmEftposSettle(strPrompt)
+        m_frmSettle = New frmEftposSettle("Please wait...")
         ' State the settle has started
         m_frmSettle.StateInTransaction = True
 

@@ -517,11 +517,10 @@ Public Class clsEftposProviderTyro
         m_intTransactionType = TransactionType.Settlement
         m_strTransactionReference = ""
         m_strTransactionAuthNo = ""
-        ' The settle form has its own prompt; the till's Prompt stays for later sales and refunds.
-        Dim strPrompt As String = "Ready to settle"
 
         'Display the settle form
-        m_frmSettle = New frmEftposSettle(strPrompt)
+        ' The settle form has its own prompt; the till's Prompt stays for later sales and refunds.
+        m_frmSettle = New frmEftposSettle("Ready to settle")
         m_frmSettle.ShowDialog(owner)
 
         'Retrieve the result from the form
